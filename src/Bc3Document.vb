@@ -469,7 +469,7 @@ Friend Class Bc3Document
 
         End Sub
 
-        Friend Function StrCodigo(pIdx As Long) As String
+        Friend Function StrCodigo(Optional pIdx As Long = 0) As String
             Dim strReturnValue As String
 
             strReturnValue = Me.StrCodigos(pIdx)
