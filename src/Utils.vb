@@ -111,7 +111,7 @@ Module Utils
         ' The counter rises before use and wraps to 0 after 17575, keeping three letters A-Z.
         If mIntSeq >= 26 * 26 * 26 Then mIntSeq = 0
         SeqId = Chr(mIntSeq Mod 26 + 65)
-        SeqId = Chr(Int(mIntSeq Mod (26 * 26) / 26) + 65) & SeqId
+        SeqId = Chr(Int((mIntSeq Mod (26 * 26)) / 26) + 65) & SeqId
         SeqId = Chr(Int(mIntSeq / (26 * 26)) + 65) & SeqId
     End Function
 End Module
