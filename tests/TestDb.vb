@@ -1,0 +1,48 @@
+' Helpers for the tests: the test database's connection values (the same variables and defaults
+' as db/setup.sh), its rows, and budgets written to temporary files.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Module TestDb
+    Friend Const PROJECT_DATE As String = "20261216080000"
+    Friend ReadOnly Server As String = Env("M2_DB_HOST", "127.0.0.1")
+    Friend ReadOnly Port As String = Env("M2_DB_PORT", "3306")
+    Friend ReadOnly User As String = Env("M2_DB_USER", "m2")
+    Friend ReadOnly Pass As String = Env("M2_DB_PASS", "m2")
+    Friend ReadOnly CompanyId As String = Env("M2_COMPANY_ID", "1")
+    Friend ReadOnly BudgetFile As String = Path.Combine(AppContext.BaseDirectory, "budget.bc3")
+
+    Private Function Env(ByVal pStrName As String, ByVal pStrDefault As String) As String
+        Dim lStrValue As String = Environment.GetEnvironmentVariable(pStrName)
+        Return If(String.IsNullOrEmpty(lStrValue), pStrDefault, lStrValue)
+    End Function
+
+    ''' <summary>A project code that no earlier run has stored.</summary>
+    Friend Function NewProjectCode() As String
+        Return "T" & Guid.NewGuid.ToString("N").Substring(0, 12)
+    End Function
+
+    Friend Function OpenDatabase(ByVal pBolTransactional As Boolean) As OdbcDatabase
+        Dim lEDB As New OdbcDatabase(pBolTransactional)
+        Assert.True(lEDB.DatabaseOpen(Server, Port, User, Pass, CompanyId), lEDB.StrError)
+        Return lEDB
+    End Function
+
+    ''' <summary>Each row of the query as its values joined by "|".</summary>
+    Friend Function Rows(ByVal pStrSQL As String) As List(Of String)
+        Dim lValues As New List(Of List(Of String))
+        Using lEDB As OdbcDatabase = OpenDatabase(False)
+            lEDB.DBSelect(pStrSQL, lValues)
+        End Using
+        Return lValues.Select(Function(r) String.Join("|", r)).ToList
+    End Function
+
+    Friend Function StoreBudget(ByVal pConnector As Connector, ByVal pStrProjectCode As String, ByRef pStrMsg As String) As Boolean
+        Return pConnector.Store(Server, Port, User, Pass, CompanyId, "P1", "D1", pStrProjectCode, PROJECT_DATE, pStrMsg)
+    End Function
+
+    Friend Function WriteBudget(ByVal ParamArray pStrLines() As String) As String
+        Dim lStrFile As String = Path.GetTempFileName()
+        File.WriteAllLines(lStrFile, pStrLines)
+        Return lStrFile
+    End Function
+End Module
