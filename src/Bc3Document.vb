@@ -446,6 +446,8 @@ Friend Class Bc3Document
 
         Friend Sub FillFechas(pStr As String)
 
+            Me.StrFechas = Split(pStr, "\")
+
         End Sub
 
 

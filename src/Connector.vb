@@ -241,6 +241,11 @@ Public Class Connector
                 ' under "X.03" is "X.03.01".
                 lLocalOBJ_Line = pStrWBS & "." & Format(lIntMedicion + 1, "00")
 
+                lDescription = pConcepto.StrCodigo() & " " & pConcepto.StrResumen
+                If pConcepto.Mediciones(0).Lineas.Count > 1 Then
+                    lDescription = lDescription & ". " & pConcepto.Mediciones(0).Lineas(lIntMedicion).StrComentario
+                End If
+
                 mAsString = mAsString & vbCrLf & lLocalOBJ_Line & " " & lStrProcessId & " " & lDescription & " [P]" & " Target: " & pConcepto.Mediciones(0).SngMedicionTotal & " Unit: " & pConcepto.StrUnidad & vbCrLf
 
                 Dim lSngQty As Single
@@ -254,10 +259,6 @@ Public Class Connector
 
                 Dim lSngTiempo As Single = CalculateTime(pConcepto, lIntMedicion, pStrMsg)
 
-                lDescription = pConcepto.StrCodigo() & " " & pConcepto.StrResumen
-                If pConcepto.Mediciones(0).Lineas.Count > 1 Then
-                    lDescription = lDescription & ". " & pConcepto.Mediciones(0).Lineas(lIntMedicion).StrComentario
-                End If
                 ' The monitoring interval is passed as 20000 / 1000 = 20; CInt rounds any
                 ' non-whole result.
                 lLocalOBJ_Mach = New EntityMapper.Mach(Nothing, lDescription, pConcepto.StrUnidad, pStrId_Pers, lLocalOBJ_Line, lSngTiempo, 0, lSngQty, mIntStShort, CInt(mIntMonCheckStatusEv / 1000), mIntDefault_LockRec)
