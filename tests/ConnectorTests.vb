@@ -35,12 +35,9 @@ Public Class ConnectorTests
 
         ' Per machine: WBS, cycle time and quantity, the schedule's target, hours and due date,
         ' the shift entries (opening and closing) and the material target.
-        Dim lStrRows = Rows("SELECT m.WBS,m.CycleT,m.CycleQ,s.Target,s.ProcessingTime,s.DueDate," &
-                            "(SELECT COUNT(*) FROM m2tspf t WHERE t.MachDate IN (s.MachDate,CONCAT(m.Id,s.DueDate)))," &
-                            "(SELECT i.Target FROM m2tsio i WHERE i.MachDate=s.MachDate AND i.Id2=s.Id) " &
-                            "FROM m2mach m JOIN m2lima a ON a.Id_Mach=m.Id JOIN m2lili p ON p.Id_Line2=a.Id_Line " &
-                            "JOIN m2sche s ON s.MachDate=CONCAT(m.Id,'" & PROJECT_DATE & "') " &
-                            "WHERE p.Id_Line1='" & lStrCode & "' ORDER BY m.WBS")
+        Dim lStrRows = MachineRows(lStrCode, "m.WBS,m.CycleT,m.CycleQ,s.Target,s.ProcessingTime,s.DueDate," &
+                                   "(SELECT COUNT(*) FROM m2tspf t WHERE t.MachDate IN (s.MachDate,CONCAT(m.Id,s.DueDate)))," &
+                                   "(SELECT i.Target FROM m2tsio i WHERE i.MachDate=s.MachDate AND i.Id2=s.Id)")
         Assert.Equal({lStrWBS & ".01.01.01|3600|4|4|1|20261216090000|4|0.4",
                       lStrWBS & ".01.01.02|2700|3|3|0.75|20261216084500|4|0.3",
                       lStrWBS & ".01.01.03|4500|5|5|1.25|20261216091500|4|0.5",
@@ -58,8 +55,14 @@ Public Class ConnectorTests
             Dim lStrTrace As String = lConnector.AsString()
             Assert.Contains(" C01 Movimiento de tierras [A]", lStrTrace)
             Assert.Contains(" C02 Cimentacion [A]", lStrTrace)
-            Assert.Contains(" [P] Target: 12 Unit: m3", lStrTrace)
-            Assert.Contains(" [P] Target: 6 Unit: m3", lStrTrace)
+            ' Each [P] line, after its WBS, names its own measurement line.
+            Assert.Equal({"  E01 Excavacion. Zanja A [P] Target: 12 Unit: m3",
+                          "  E01 Excavacion. Zanja B [P] Target: 12 Unit: m3",
+                          "  E01 Excavacion. Zanja C [P] Target: 12 Unit: m3",
+                          "  E02 Zapatas. Zapata Z1 [P] Target: 6 Unit: m3",
+                          "  E02 Zapatas. Zapata Z2 [P] Target: 6 Unit: m3",
+                          "  E02 Zapatas. Zapata Z3 [P] Target: 6 Unit: m3"},
+                         lStrTrace.Split(vbCrLf).Where(Function(l) l.Contains("[P]")).Select(Function(l) l.Substring(l.IndexOf(" "))))
         End Using
     End Sub
 

@@ -36,6 +36,16 @@ Module TestDb
         Return lValues.Select(Function(r) String.Join("|", r)).ToList
     End Function
 
+    ''' <summary>
+    ''' For each machine of a stored project, in WBS order, the given columns of the machine (m)
+    ''' and of its schedule row (s) at the project date.
+    ''' </summary>
+    Friend Function MachineRows(ByVal pStrProjectCode As String, ByVal pStrColumns As String) As List(Of String)
+        Return Rows("SELECT " & pStrColumns & " FROM m2mach m JOIN m2lima a ON a.Id_Mach=m.Id " &
+                    "JOIN m2lili p ON p.Id_Line2=a.Id_Line JOIN m2sche s ON s.MachDate=CONCAT(m.Id,'" & PROJECT_DATE & "') " &
+                    "WHERE p.Id_Line1='" & pStrProjectCode & "' ORDER BY m.WBS")
+    End Function
+
     Friend Function StoreBudget(ByVal pConnector As Connector, ByVal pStrProjectCode As String, ByRef pStrMsg As String) As Boolean
         Return pConnector.Store(Server, Port, User, Pass, CompanyId, "P1", "D1", pStrProjectCode, PROJECT_DATE, pStrMsg)
     End Function

@@ -1,0 +1,83 @@
+' The rules and error paths that Store rests on, against the test database.
+Public Class StoreTests
+
+    Private Shared Function ImportAndStore(ByVal pStrFile As String, ByVal pStrCode As String, ByRef pStrMsg As String) As Boolean
+        Using lConnector As New Connector
+            Assert.True(lConnector.Import(pStrFile, pStrMsg))
+            Return StoreBudget(lConnector, pStrCode, pStrMsg)
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub Store_MultipliesJorTimeByEight_AndGivesStepZeroToASingleDimensionlessLine()
+        Dim lStrCode As String = NewProjectCode()
+        Dim lStrMsg As String = Nothing
+        Assert.True(ImportAndStore(WriteBudget("~K|\2\EUR\|", "~C|R##||Obra|0\|161226\|0|", "~C|C1#||Capitulo|0\|161226\|0|",
+                                               "~C|J1|jor|Jornada|1\|161226\|0|", "~C|S1|m2|Solera|1\|161226\|0|", "~C|O01|h|Peon|18\|161226\|1|",
+                                               "~D|R##|C1#\1\1\|", "~D|C1#|J1\1\1\S1\1\1\|", "~D|J1|O01\1\0.5\|", "~D|S1|O01\1\0.25\|",
+                                               "~M|C1\J1|1\1\|5|\Tramo 1\2\\\\\Tramo 2\3\\\\|", "~M|C1\S1|1\2\|4|\Unica\4\\\\|"),
+                                   lStrCode, lStrMsg), lStrMsg)
+        Assert.Equal({"J1|1|28800", "J1|2|43200", "S1|0|3600"}, MachineRows(lStrCode, "s.OrderId,s.Step,m.CycleT"))
+    End Sub
+
+    <Fact>
+    Public Sub Store_Twice_AddsNoSecondScheduleRow()
+        Dim lStrCode As String = NewProjectCode()
+        Dim lStrMsg As String = Nothing
+        Using lConnector As New Connector
+            Assert.True(lConnector.Import(BudgetFile, lStrMsg))
+            Assert.True(StoreBudget(lConnector, lStrCode, lStrMsg), lStrMsg)
+            Assert.True(StoreBudget(lConnector, lStrCode, lStrMsg), lStrMsg)
+        End Using
+        Assert.Equal(6, MachineRows(lStrCode, "s.Id").Count)
+    End Sub
+
+    <Fact>
+    Public Sub Store_WithAWrongPassword_ReturnsFalseWithItsMessage()
+        Dim lStrMsg As String = Nothing
+        Using lConnector As New Connector
+            Assert.True(lConnector.Import(BudgetFile, lStrMsg))
+            Assert.False(lConnector.Store(Server, Port, User, Pass & "-wrong", CompanyId, "P1", "D1", NewProjectCode(), PROJECT_DATE, lStrMsg))
+        End Using
+        Assert.Equal("Error in Connector.StoreDB", lStrMsg)
+    End Sub
+
+    <Fact>
+    Public Sub Store_OfAnItemWithoutMeasurement_FailsAndLeavesNoRows()
+        Dim lStrCode As String = NewProjectCode()
+        Dim lStrMsg As String = Nothing
+        Assert.False(ImportAndStore(WriteBudget("~K|\2\EUR\|", "~C|R##||Obra|0\|161226\|0|", "~C|C1#||Capitulo|0\|161226\|0|",
+                                                "~C|S1|m2|Solera|1\|161226\|0|", "~D|R##|C1#\1\1\|", "~D|C1#|S1\1\1\|"),
+                                    lStrCode, lStrMsg))
+        Assert.Equal("Error in Connector.StoreDB", lStrMsg)
+        Assert.Empty(Rows("SELECT Id FROM m2line WHERE Id='" & lStrCode & "' UNION SELECT Id_Line2 FROM m2lili WHERE Id_Line1='" & lStrCode & "'"))
+    End Sub
+
+    <Fact>
+    Public Sub AlphaIdNext_GivesTheFirstFreeCode()
+        Dim lStrMsg As String = Nothing
+        Using lEDB As OdbcDatabase = OpenDatabase(True)
+            Dim lMapper As New EntityMapper(lEDB)
+            Assert.True(lEDB.DBExecute("CREATE TEMPORARY TABLE ids (Id VARCHAR(8))"))
+            Assert.True(lEDB.DBExecute("INSERT INTO ids VALUES ('1'),('2'),('3'),('4'),('5'),('6'),('7'),('8'),('9'),('A'),('C')"))
+            Assert.Equal("B", EntityMapper.Alpha_Id_Next("ids", "Id", lStrMsg))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PersonShiftLog_AddsOnOpeningAndRemovesOnClosing()
+        Dim lStrMach As String = NewProjectCode()
+        Dim lStrMsg As String = Nothing
+        Dim lValues As New List(Of List(Of String))
+        ' Never committed: disposing the database rolls the rows back.
+        Using lEDB As OdbcDatabase = OpenDatabase(True)
+            Dim lMapper As New EntityMapper(lEDB)
+            Assert.True(New EntityMapper.PersonShiftLog(lStrMach & "1", lStrMach & PROJECT_DATE, "O01", 1, "P1").StoreDB(lStrMsg), lStrMsg)
+            Assert.True(New EntityMapper.PersonShiftLog(lStrMach & "2", lStrMach & PROJECT_DATE, "O02", 2, "P1").StoreDB(lStrMsg), lStrMsg)
+            Assert.True(New EntityMapper.PersonShiftLog(lStrMach & "3", lStrMach & "20261216100000", "O01", 0, "P1").StoreDB(lStrMsg), lStrMsg)
+            lEDB.DBSelect("SELECT OperNames FROM m2tspf WHERE Id LIKE '" & lStrMach & "%' ORDER BY Id", lValues)
+        End Using
+        Assert.Equal({"O01", "O01,O02", "O02"}, lValues.Select(Function(r) r(0)))
+    End Sub
+
+End Class
