@@ -24,10 +24,7 @@ Public Class ConnectorTests
     Public Sub Store_WritesAreasProcessesScheduleAndAssignments()
         Dim lStrCode As String = NewProjectCode()
         Dim lStrMsg As String = Nothing
-        Using lConnector As New Connector
-            Assert.True(lConnector.Import(BudgetFile, lStrMsg))
-            Assert.True(StoreBudget(lConnector, lStrCode, lStrMsg), lStrMsg)
-        End Using
+        Assert.True(ImportAndStore(BudgetFile, lStrCode, lStrMsg), lStrMsg)
 
         Dim lStrWBS As String = Rows("SELECT WBS FROM m2line WHERE Id='" & lStrCode & "'").Single
         Assert.Equal({"C01 Movimiento de tierras|0|" & lStrWBS & ".01", "C02 Cimentacion|0|" & lStrWBS & ".02"},

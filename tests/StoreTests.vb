@@ -1,13 +1,6 @@
 ' The rules and error paths that Store rests on, against the test database.
 Public Class StoreTests
 
-    Private Shared Function ImportAndStore(ByVal pStrFile As String, ByVal pStrCode As String, ByRef pStrMsg As String) As Boolean
-        Using lConnector As New Connector
-            Assert.True(lConnector.Import(pStrFile, pStrMsg))
-            Return StoreBudget(lConnector, pStrCode, pStrMsg)
-        End Using
-    End Function
-
     <Fact>
     Public Sub Store_MultipliesJorTimeByEight_AndGivesStepZeroToASingleDimensionlessLine()
         Dim lStrCode As String = NewProjectCode()

@@ -50,6 +50,13 @@ Module TestDb
         Return pConnector.Store(Server, Port, User, Pass, CompanyId, "P1", "D1", pStrProjectCode, PROJECT_DATE, pStrMsg)
     End Function
 
+    Friend Function ImportAndStore(ByVal pStrFile As String, ByVal pStrCode As String, ByRef pStrMsg As String) As Boolean
+        Using lConnector As New Connector
+            Assert.True(lConnector.Import(pStrFile, pStrMsg))
+            Return StoreBudget(lConnector, pStrCode, pStrMsg)
+        End Using
+    End Function
+
     Friend Function WriteBudget(ByVal ParamArray pStrLines() As String) As String
         Dim lStrFile As String = Path.GetTempFileName()
         File.WriteAllLines(lStrFile, pStrLines)
