@@ -26,9 +26,9 @@ Public Class ConnectorTests
         Dim lStrMsg As String = Nothing
         Assert.True(ImportAndStore(BudgetFile, lStrCode, lStrMsg), lStrMsg)
 
-        Dim lStrWBS As String = Rows("SELECT WBS FROM m2line WHERE Id='" & lStrCode & "'").Single
+        Dim lStrWBS As String = Rows("SELECT WBS FROM m2line WHERE Id=?", lStrCode).Single
         Assert.Equal({"C01 Movimiento de tierras|0|" & lStrWBS & ".01", "C02 Cimentacion|0|" & lStrWBS & ".02"},
-                     Rows("SELECT l.`Desc`,l.EType,l.WBS FROM m2line l JOIN m2lili p ON p.Id_Line2=l.Id WHERE p.Id_Line1='" & lStrCode & "' ORDER BY l.WBS"))
+                     Rows("SELECT l.`Desc`,l.EType,l.WBS FROM m2line l JOIN m2lili p ON p.Id_Line2=l.Id WHERE p.Id_Line1=? ORDER BY l.WBS", lStrCode))
 
         ' Per machine: WBS, cycle time and quantity, the schedule's target, hours and due date,
         ' the shift entries (opening and closing) and the material target.

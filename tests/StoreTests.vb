@@ -43,7 +43,7 @@ Public Class StoreTests
                                                 "~C|S1|m2|Solera|1\|161226\|0|", "~D|R##|C1#\1\1\|", "~D|C1#|S1\1\1\|"),
                                     lStrCode, lStrMsg))
         Assert.Equal("Error in Connector.StoreDB", lStrMsg)
-        Assert.Empty(Rows("SELECT Id FROM m2line WHERE Id='" & lStrCode & "' UNION SELECT Id_Line2 FROM m2lili WHERE Id_Line1='" & lStrCode & "'"))
+        Assert.Empty(Rows("SELECT Id FROM m2line WHERE Id=? UNION SELECT Id_Line2 FROM m2lili WHERE Id_Line1=?", lStrCode, lStrCode))
     End Sub
 
     <Fact>
@@ -52,7 +52,7 @@ Public Class StoreTests
         Using lEDB As OdbcDatabase = OpenDatabase(True)
             Dim lMapper As New EntityMapper(lEDB)
             Assert.True(lEDB.DBExecute("CREATE TEMPORARY TABLE ids (Id VARCHAR(8))"))
-            Assert.True(lEDB.DBExecute("INSERT INTO ids VALUES ('1'),('2'),('3'),('4'),('5'),('6'),('7'),('8'),('9'),('A'),('C')"))
+            Query(lEDB, "INSERT INTO ids VALUES (?),(?),(?),(?),(?),(?),(?),(?),(?),(?),(?)", "1", "2", "3", "4", "5", "6", "7", "8", "9", "A", "C")
             Assert.Equal("B", EntityMapper.Alpha_Id_Next("ids", "Id", lStrMsg))
         End Using
     End Sub
@@ -61,16 +61,16 @@ Public Class StoreTests
     Public Sub PersonShiftLog_AddsOnOpeningAndRemovesOnClosing()
         Dim lStrMach As String = NewProjectCode()
         Dim lStrMsg As String = Nothing
-        Dim lValues As New List(Of List(Of String))
+        Dim lStrNames As List(Of String)
         ' Never committed: disposing the database rolls the rows back.
         Using lEDB As OdbcDatabase = OpenDatabase(True)
             Dim lMapper As New EntityMapper(lEDB)
             Assert.True(New EntityMapper.PersonShiftLog(lStrMach & "1", lStrMach & PROJECT_DATE, "O01", 1, "P1").StoreDB(lStrMsg), lStrMsg)
             Assert.True(New EntityMapper.PersonShiftLog(lStrMach & "2", lStrMach & PROJECT_DATE, "O02", 2, "P1").StoreDB(lStrMsg), lStrMsg)
             Assert.True(New EntityMapper.PersonShiftLog(lStrMach & "3", lStrMach & "20261216100000", "O01", 0, "P1").StoreDB(lStrMsg), lStrMsg)
-            lEDB.DBSelect("SELECT OperNames FROM m2tspf WHERE Id LIKE '" & lStrMach & "%' ORDER BY Id", lValues)
+            lStrNames = Query(lEDB, "SELECT OperNames FROM m2tspf WHERE Id LIKE CONCAT(?,'%') ORDER BY Id", lStrMach)
         End Using
-        Assert.Equal({"O01", "O01,O02", "O02"}, lValues.Select(Function(r) r(0)))
+        Assert.Equal({"O01", "O01,O02", "O02"}, lStrNames)
     End Sub
 
 End Class

@@ -27,13 +27,31 @@ Module TestDb
         Return lEDB
     End Function
 
-    ''' <summary>Each row of the query as its values joined by "|".</summary>
-    Friend Function Rows(ByVal pStrSQL As String) As List(Of String)
-        Dim lValues As New List(Of List(Of String))
-        Using lEDB As OdbcDatabase = OpenDatabase(False)
-            lEDB.DBSelect(pStrSQL, lValues)
+    ''' <summary>
+    ''' Runs pStrSQL with its "?" values bound as parameters, on the database's own connection and
+    ''' pending transaction, and returns each row as its values joined by "|".
+    ''' </summary>
+    Friend Function Query(ByVal pEDB As OdbcDatabase, ByVal pStrSQL As String, ByVal ParamArray pValues() As Object) As List(Of String)
+        Dim lFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+        Dim lStrRows As New List(Of String)
+        Using lCommand As New System.Data.Odbc.OdbcCommand(pStrSQL, GetType(OdbcDatabase).GetField("mCon", lFlags).GetValue(pEDB))
+            lCommand.Transaction = GetType(OdbcDatabase).GetField("mTrans", lFlags).GetValue(pEDB)
+            For Each lValue In pValues
+                lCommand.Parameters.AddWithValue("?", lValue)
+            Next
+            Using lReader = lCommand.ExecuteReader()
+                Do While lReader.Read
+                    lStrRows.Add(String.Join("|", Enumerable.Range(0, lReader.FieldCount).Select(Function(i) CStr(lReader(i)))))
+                Loop
+            End Using
         End Using
-        Return lValues.Select(Function(r) String.Join("|", r)).ToList
+        Return lStrRows
+    End Function
+
+    Friend Function Rows(ByVal pStrSQL As String, ByVal ParamArray pValues() As Object) As List(Of String)
+        Using lEDB As OdbcDatabase = OpenDatabase(False)
+            Return Query(lEDB, pStrSQL, pValues)
+        End Using
     End Function
 
     ''' <summary>
@@ -42,8 +60,8 @@ Module TestDb
     ''' </summary>
     Friend Function MachineRows(ByVal pStrProjectCode As String, ByVal pStrColumns As String) As List(Of String)
         Return Rows("SELECT " & pStrColumns & " FROM m2mach m JOIN m2lima a ON a.Id_Mach=m.Id " &
-                    "JOIN m2lili p ON p.Id_Line2=a.Id_Line JOIN m2sche s ON s.MachDate=CONCAT(m.Id,'" & PROJECT_DATE & "') " &
-                    "WHERE p.Id_Line1='" & pStrProjectCode & "' ORDER BY m.WBS")
+                    "JOIN m2lili p ON p.Id_Line2=a.Id_Line JOIN m2sche s ON s.MachDate=CONCAT(m.Id,?) " &
+                    "WHERE p.Id_Line1=? ORDER BY m.WBS", PROJECT_DATE, pStrProjectCode)
     End Function
 
     Friend Function StoreBudget(ByVal pConnector As Connector, ByVal pStrProjectCode As String, ByRef pStrMsg As String) As Boolean
