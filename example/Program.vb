@@ -10,6 +10,10 @@ Module Program
         Dim lStrMsg As String = ""
         Dim lBolImport As Boolean = lConnector.Import(pStrArgs(0), lStrMsg)
         Console.WriteLine("Import " & lBolImport & " " & lStrMsg)
+        If Not lBolImport Then
+            CType(lConnector, IDisposable).Dispose()
+            Return 1
+        End If
         lStrMsg = ""
         Dim lBolStore As Boolean = lConnector.Store(pStrArgs(1), pStrArgs(2), pStrArgs(3), pStrArgs(4), pStrArgs(5), pStrArgs(6), pStrArgs(7), pStrArgs(8), pStrArgs(9), lStrMsg)
         Console.WriteLine("Store " & lBolStore & " " & lStrMsg)

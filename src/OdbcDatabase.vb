@@ -115,7 +115,7 @@ Class OdbcDatabase : Implements IDisposable
     Private disposedValue As Boolean ' To detect redundant calls
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
-            If disposing Then
+            If disposing And mCon IsNot Nothing Then
                 mCon.Dispose()
             End If
         End If

@@ -44,8 +44,12 @@ Public Class Bc3DocumentTests
     <Fact>
     Public Sub Import_FailsOnAMissingFileAndOnAMeasurementBeforeItsConcept()
         Dim lStrMsg As String = Nothing
-        Assert.False(New Connector().Import(Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".bc3"), lStrMsg))
-        Assert.False(New Connector().Import(WriteBudget("~M|C1\E1|1\|1|\L1\1\\\\|", "~C|E1|m|Partida|1\|161226\|0|"), lStrMsg))
+        Using lConnector As New Connector
+            Assert.False(lConnector.Import(Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".bc3"), lStrMsg))
+        End Using
+        Using lConnector As New Connector
+            Assert.False(lConnector.Import(WriteBudget("~M|C1\E1|1\|1|\L1\1\\\\|", "~C|E1|m|Partida|1\|161226\|0|"), lStrMsg))
+        End Using
     End Sub
 
 End Class

@@ -3,11 +3,12 @@ Public Class ConnectorTests
 
     <Fact>
     Public Sub Import_ReadsConceptsChildrenAndMeasurements()
-        Dim lConnector As New Connector
         Dim lStrMsg As String = Nothing
-        Assert.True(lConnector.Import(BudgetFile, lStrMsg))
-
-        Dim lDoc As Bc3Document = GetType(Connector).GetField("mBDC3", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(lConnector)
+        Dim lDoc As Bc3Document
+        Using lConnector As New Connector
+            Assert.True(lConnector.Import(BudgetFile, lStrMsg))
+            lDoc = GetType(Connector).GetField("mBDC3", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(lConnector)
+        End Using
         Assert.Equal(8, lDoc.Conceptos.Count)
         Assert.Equal("OBRA", lDoc.Raiz.StrCodigo)
         Assert.Equal({"C01#", "C02#"}, lDoc.Raiz.Hijos.Select(Function(h) h.StrCodigo))
