@@ -38,20 +38,22 @@ Class OdbcDatabase : Implements IDisposable
     End Sub
 
     ''' <summary>
-    ''' Returns True only when at least one row with at least one column was read; an empty result
-    ''' returns False without setting StrError.
+    ''' Returns True only when at least one row with at least one column was read and no error
+    ''' followed; an empty result returns False without setting StrError. Each "?" in the command
+    ''' takes the next of pParams.
     ''' </summary>
-    Friend Function DBSelect(ByVal pStrSQLCommand As String, ByRef pStrValues As List(Of List(Of String))) As Boolean
+    Friend Function DBSelect(ByVal pStrSQLCommand As String, ByRef pStrValues As List(Of List(Of String)), ByVal ParamArray pParams() As Object) As Boolean
         pStrValues.Clear()
         Dim lBolReturn As Boolean
+        Dim lOCDReader As OdbcDataReader = Nothing
         Try
-            Dim lOCDReader As OdbcDataReader
             Dim lList As List(Of String)
             Dim lInt As Integer
 
             ' Open Reader and read
             Dim lOCDCommand As New OdbcCommand(pStrSQLCommand)
             lOCDCommand.Connection = mCon
+            AddParams(lOCDCommand, pParams)
             ' Reads join the pending transaction, if any, so they see this object's uncommitted
             ' changes.
             lOCDCommand.Transaction = mTrans
@@ -59,7 +61,8 @@ Class OdbcDatabase : Implements IDisposable
             Do While lOCDReader.Read
                 lList = New List(Of String)
                 For lInt = 0 To lOCDReader.FieldCount - 1
-                    lList.Add(CStr(lOCDReader.Item(lInt)))
+                    ' A database NULL is read as Nothing.
+                    lList.Add(If(lOCDReader.IsDBNull(lInt), Nothing, CStr(lOCDReader.Item(lInt))))
                     lBolReturn = True
                 Next
                 pStrValues.Add(lList)
@@ -67,12 +70,13 @@ Class OdbcDatabase : Implements IDisposable
             lOCDReader.Close()
             Return lBolReturn
         Catch ex As Exception
+            If lOCDReader IsNot Nothing Then lOCDReader.Close()
             mStrError = "Error " & ex.Message & " In " & "EDB.DBSelect(" & ex.Source & ")"
-            Return lBolReturn
+            Return False
         End Try
     End Function
 
-    Friend Function DBExecute(ByVal pStrSQLCommand As String) As Boolean
+    Friend Function DBExecute(ByVal pStrSQLCommand As String, ByVal ParamArray pParams() As Object) As Boolean
         Try
             ' When transactional, the transaction is begun lazily by the first command and stays
             ' open until DBCommit or a failure.
@@ -82,6 +86,7 @@ Class OdbcDatabase : Implements IDisposable
             Dim lOCDCommand As New OdbcCommand(pStrSQLCommand)
             lOCDCommand.Connection = mCon
             lOCDCommand.Transaction = mTrans
+            AddParams(lOCDCommand, pParams)
             lOCDCommand.ExecuteNonQuery()
             Return True
         Catch ex As Exception
@@ -95,8 +100,19 @@ Class OdbcDatabase : Implements IDisposable
             Return False
         End Try
     End Function
+    ''' <summary>
+    ''' Binds each value to the next "?" of the command; Nothing is written as an empty text.
+    ''' </summary>
+    Private Sub AddParams(ByVal pOCDCommand As OdbcCommand, ByVal pParams() As Object)
+        For Each lParam As Object In pParams
+            pOCDCommand.Parameters.AddWithValue("?", If(lParam, ""))
+        Next
+    End Sub
     Friend Function DBGetColumn(ByVal pStrTable As String, ByVal pStrField As String) As DataColumn
-        Dim daSchema As System.Data.DataTable = mCon.GetSchema(pStrTable)
+        ' The table's columns come from an empty select on it, inside the pending transaction.
+        Dim daSchema As New System.Data.DataTable
+        Dim lODAdapter As New OdbcDataAdapter(New OdbcCommand("SELECT * FROM " & pStrTable & " WHERE 1=0", mCon, mTrans))
+        lODAdapter.FillSchema(daSchema, SchemaType.Source)
         Return daSchema.Columns(pStrField)
     End Function
     ''' <summary>

@@ -47,6 +47,16 @@ Public Class StoreTests
     End Sub
 
     <Fact>
+    Public Sub Database_ReadsNullsAndATablesColumn()
+        Dim lRows As New List(Of List(Of String))
+        Using lEDB As OdbcDatabase = OpenDatabase(False)
+            Assert.True(lEDB.DBSelect("SELECT 'a',NULL UNION ALL SELECT NULL,'b'", lRows), lEDB.StrError)
+            Assert.Equal(GetType(String), lEDB.DBGetColumn("m2mach", "Desc").DataType)
+        End Using
+        Assert.Equal({"a", Nothing, Nothing, "b"}, lRows.SelectMany(Function(r) r))
+    End Sub
+
+    <Fact>
     Public Sub AlphaIdNext_GivesTheFirstFreeCode()
         Dim lStrMsg As String = Nothing
         Using lEDB As OdbcDatabase = OpenDatabase(True)
