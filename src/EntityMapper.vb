@@ -387,8 +387,8 @@ Class EntityMapper
             Try
                 If cEDB.DBSelect("SELECT `Id` FROM m2line,m2lili " & _
                                  "WHERE `Id`=`Id_Line2` " & _
-                                 "AND `Id_Line1`='" & pStrId_Line & "' " & _
-                                 "AND `Desc`='" & mStrDesc & "'", vADataBase) Then
+                                 "AND `Id_Line1`=? " & _
+                                 "AND `Desc`=?", vADataBase, pStrId_Line, mStrDesc) Then
                     If vADataBase.Count = 1 Then
                         StrId_Line = vADataBase(0)(0)
                     Else
@@ -433,7 +433,7 @@ Class EntityMapper
                     End If
                 End If
                 If cEDB.DBExecute("REPLACE INTO m2line (`Id`,`Desc`,`EType`,`WBS`) " & _
-                                  "VALUES('" & StrId_Line & "','" & mStrDesc & "'," & mIntEType & ",'" & StrWBS & "')") Then
+                                  "VALUES(?,?," & mIntEType & ",?)", StrId_Line, mStrDesc, StrWBS) Then
                     Return True
                 End If
 
@@ -505,8 +505,8 @@ Class EntityMapper
             Try
                 If cEDB.DBSelect("SELECT `Id` FROM m2mach,m2lima " & _
                                  "WHERE `Id`=`Id_Mach` " & _
-                                 "AND `Id_Line`='" & pStrId_Line & "' " & _
-                                 "AND `Desc`='" & mStrDesc & "'", vADataBase) Then
+                                 "AND `Id_Line`=? " & _
+                                 "AND `Desc`=?", vADataBase, pStrId_Line, mStrDesc) Then
                     If vADataBase.Count = 1 Then
                         StrId_Mach = vADataBase(0)(0)
                     Else
@@ -539,20 +539,16 @@ Class EntityMapper
                             End If
                         End If
                         If cEDB.DBExecute("INSERT IGNORE INTO m2mach (`Id`,`Order`,`Desc`,`Id_Calc`,`CycleT`,`MaxCycleT`,`CycleQ`,`Id_Unit`,`Opers`,`Resps`,`StShort`,`PrShort`,`LockRec`,`GenPStart`,`LimProdToSche`,`WBS`) " & _
-                                          "VALUES('" & StrId_Mach & "'," & _
-                                                 mIntOrder & ",'" & _
-                                                 mStrDesc & "','" & _
-                                                 mStrUnit & "'," & _
+                                          "VALUES(?," & _
+                                                 mIntOrder & ",?,?," & _
                                                  ConvertToSQLDecimalSymbol(SngCycleT) & "," & _
                                                  ConvertToSQLDecimalSymbol(mSngMaxCycleT) & "," & _
-                                                 ConvertToSQLDecimalSymbol(mSngCycleQ) & ",'" & _
-                                                 mStrUnit & "'," & _
-                                                 mIntOpers & ",'" & _
-                                                 mStrId_Pers & "'," & _
+                                                 ConvertToSQLDecimalSymbol(mSngCycleQ) & ",?," & _
+                                                 mIntOpers & ",?," & _
                                                  mIntStShort & "," & _
                                                  mIntPrShort & "," & _
-                                                 mIntLockRec & ",1,1,'" & _
-                                                 mStrWBS & "')") Then
+                                                 mIntLockRec & ",1,1,?)", _
+                                                 StrId_Mach, mStrDesc, mStrUnit, mStrUnit, mStrId_Pers, mStrWBS) Then
                             Return True
                         Else
                             pStrMsg = "Error in StoreDB(" & ToString() & ")"
@@ -560,21 +556,21 @@ Class EntityMapper
                         End If
                     End If
 
+                    ' An existing machine keeps its order.
+                    If cEDB.DBSelect("SELECT `Order` FROM m2mach WHERE `Id`=?", vADataBase, StrId_Mach) Then
+                        mIntOrder = CInt(vADataBase(0)(0))
+                    End If
                     If cEDB.DBExecute("REPLACE INTO m2mach (`Id`,`Order`,`Desc`,`Id_Calc`,`CycleT`,`MaxCycleT`,`CycleQ`,`Id_Unit`,`Opers`,`Resps`,`StShort`,`PrShort`,`LockRec`,`GenPStart`,`LimProdToSche`,`WBS`) " & _
-                                      "VALUES('" & StrId_Mach & "'," & _
-                                             mIntOrder & ",'" & _
-                                             mStrDesc & "','" & _
-                                             mStrUnit & "'," & _
+                                      "VALUES(?," & _
+                                             mIntOrder & ",?,?," & _
                                              ConvertToSQLDecimalSymbol(SngCycleT) & "," & _
                                              ConvertToSQLDecimalSymbol(mSngMaxCycleT) & "," & _
-                                             ConvertToSQLDecimalSymbol(mSngCycleQ) & ",'" & _
-                                             mStrUnit & "'," & _
-                                             mIntOpers & ",'" & _
-                                             mStrId_Pers & "'," & _
+                                             ConvertToSQLDecimalSymbol(mSngCycleQ) & ",?," & _
+                                             mIntOpers & ",?," & _
                                              mIntStShort & "," & _
                                              mIntPrShort & "," & _
-                                             mIntLockRec & ",1,1,'" & _
-                                             mStrWBS & "')") Then
+                                             mIntLockRec & ",1,1,?)", _
+                                             StrId_Mach, mStrDesc, mStrUnit, mStrUnit, mStrId_Pers, mStrWBS) Then
                         Return True
                     End If
 
@@ -590,20 +586,16 @@ Class EntityMapper
         Friend Function UpdateDB(ByRef pStrMsg As String) As Boolean
             Try
                 If cEDB.DBExecute("REPLACE INTO m2mach (`Id`,`Order`,`Desc`,`Id_Calc`,`CycleT`,`MaxCycleT`,`CycleQ`,`Id_Unit`,`Opers`,`Resps`,`StShort`,`PrShort`,`LockRec`,`GenPStart`,`LimProdToSche`,`WBS`) " & _
-                                  "VALUES('" & StrId_Mach & "'," & _
-                                         mIntOrder & ",'" & _
-                                         mStrDesc & "','" & _
-                                         mStrUnit & "'," & _
+                                  "VALUES(?," & _
+                                         mIntOrder & ",?,?," & _
                                          ConvertToSQLDecimalSymbol(SngCycleT) & "," & _
                                          ConvertToSQLDecimalSymbol(mSngMaxCycleT) & "," & _
-                                         ConvertToSQLDecimalSymbol(mSngCycleQ) & ",'" & _
-                                         mStrUnit & "'," & _
-                                         mIntOpers & ",'" & _
-                                         mStrId_Pers & "'," & _
+                                         ConvertToSQLDecimalSymbol(mSngCycleQ) & ",?," & _
+                                         mIntOpers & ",?," & _
                                          mIntStShort & "," & _
                                          mIntPrShort & "," & _
-                                         mIntLockRec & ",1,1,'" & _
-                                         mStrWBS & "')") Then
+                                         mIntLockRec & ",1,1,?)", _
+                                         StrId_Mach, mStrDesc, mStrUnit, mStrUnit, mStrId_Pers, mStrWBS) Then
                     Return True
                 End If
 
@@ -786,7 +778,7 @@ Class EntityMapper
         Friend Function StoreDB(ByRef pStrMsg As String) As Boolean
             Try
                 If cEDB.DBExecute("INSERT IGNORE INTO m2pers (`Id`,`Name`) " & _
-                                  "VALUES('" & mStrId_Pers & "','" & mStrName & "')") Then
+                                  "VALUES(?,?)", mStrId_Pers, mStrName) Then
                     Return True
                 End If
 
@@ -814,7 +806,7 @@ Class EntityMapper
         Friend Function StoreDB(ByRef pStrMsg As String) As Boolean
             Try
                 If cEDB.DBExecute("REPLACE INTO m2prod (`Id`,`Desc`) " & _
-                                  "VALUES('" & mStrId_Pers & "','" & mStrDesc & "')") Then
+                                  "VALUES(?,?)", mStrId_Pers, mStrDesc) Then
                     Return True
                 End If
 

@@ -14,15 +14,37 @@ Public Class StoreTests
     End Sub
 
     <Fact>
-    Public Sub Store_Twice_AddsNoSecondScheduleRow()
+    Public Sub Store_KeepsQuotesInDescriptionsAndNames_AndFindsThemAgain()
         Dim lStrCode As String = NewProjectCode()
+        Dim lStrPers As String = "O" & lStrCode
         Dim lStrMsg As String = Nothing
         Using lConnector As New Connector
-            Assert.True(lConnector.Import(BudgetFile, lStrMsg))
+            Assert.True(lConnector.Import(WriteBudget("~K|\2\EUR\|", "~C|R##||Obra|0\|161226\|0|", "~C|C1#||Movimiento d'tierras|0\|161226\|0|",
+                                                      "~C|S1|m2|Solera 'A'|1\|161226\|0|", "~C|" & lStrPers & "|h|Peon d'obra|18\|161226\|1|",
+                                                      "~D|R##|C1#\1\1\|", "~D|C1#|S1\1\1\|", "~D|S1|" & lStrPers & "\1\0.25\|", "~M|C1\S1|1\1\|4|\Unica\4\\\\|"),
+                                          lStrMsg))
+            ' The second store finds the line and the machine again by their descriptions.
             Assert.True(StoreBudget(lConnector, lStrCode, lStrMsg), lStrMsg)
             Assert.True(StoreBudget(lConnector, lStrCode, lStrMsg), lStrMsg)
         End Using
+        Assert.Equal({"C1 Movimiento d'tierras"}, Rows("SELECT l.`Desc` FROM m2line l JOIN m2lili p ON p.Id_Line2=l.Id WHERE p.Id_Line1=?", lStrCode))
+        Assert.Equal({"S1 Solera 'A'|Solera 'A'"}, MachineRows(lStrCode, "m.`Desc`,(SELECT d.`Desc` FROM m2prod d WHERE d.Id=s.OrderId)"))
+        Assert.Equal({"Peon d'obra"}, Rows("SELECT Name FROM m2pers WHERE Id=?", lStrPers))
+    End Sub
+
+    <Fact>
+    Public Sub Store_Twice_AddsNoSecondScheduleRow_AndKeepsTheMachinesOrder()
+        Dim lStrCode As String = NewProjectCode()
+        Dim lStrMsg As String = Nothing
+        Dim lStrOrders As List(Of String)
+        Using lConnector As New Connector
+            Assert.True(lConnector.Import(BudgetFile, lStrMsg))
+            Assert.True(StoreBudget(lConnector, lStrCode, lStrMsg), lStrMsg)
+            lStrOrders = MachineRows(lStrCode, "m.`Order`")
+            Assert.True(StoreBudget(lConnector, lStrCode, lStrMsg), lStrMsg)
+        End Using
         Assert.Equal(6, MachineRows(lStrCode, "s.Id").Count)
+        Assert.Equal(lStrOrders, MachineRows(lStrCode, "m.`Order`"))
     End Sub
 
     <Fact>
