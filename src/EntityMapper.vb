@@ -400,7 +400,8 @@ Class EntityMapper
                     pBolNew = True
                 End If
 
-                Return True
+                ' Alpha_Id_Next gives Nothing when it fails.
+                Return StrId_Line IsNot Nothing
             Catch ex As Exception
                 pStrMsg = "Error " & ex.Message & " in GetIdByDesc(" & ex.Source & ")"
                 Return False
@@ -518,7 +519,8 @@ Class EntityMapper
                     pBolNew = True
                 End If
 
-                Return True
+                ' Alpha_Id_Next gives Nothing when it fails.
+                Return StrId_Mach IsNot Nothing
             Catch ex As Exception
                 pStrMsg = "Error " & ex.Message & " in GetIdByDesc(" & ex.Source & ")"
                 Return False
