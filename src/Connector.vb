@@ -68,7 +68,7 @@ Public Class Connector
         mEDB.DatabaseClose()
 
         If Not Store Then
-            pStrMsg = "Error in Connector.StoreDB"
+            pStrMsg = "Error in Connector.StoreDB: " & lStrId_Curr
         End If
 
     End Function
@@ -367,19 +367,29 @@ Public Class Connector
             lLocalOBJ_Task = mBDC3.FindConcepto(pConcepto.Hijos(lIntDescomposicion).StrCodigo, "")
             If (lLocalOBJ_Task.BytTipo = 1 Or lLocalOBJ_Task.BytTipo = 2) AndAlso
                (lLocalOBJ_Task.StrUnidad = "h" Or lLocalOBJ_Task.StrUnidad = "jor") Then
-                mAsString = mAsString & "Rendimiento: " & pConcepto.Hijos(lIntDescomposicion).SngRendimiento & ", Medicion: " & pConcepto.Mediciones(0).Lineas(pIntLinea).SngLineaMedicionTotal & ", Factor: " & pConcepto.Hijos(lIntDescomposicion).SngFactor & vbCrLf
+                mAsString = mAsString & "Rendimiento: " & pConcepto.Hijos(lIntDescomposicion).SngRendimiento & ", Medicion: " & LineaTotal(pConcepto, pIntLinea) & ", Factor: " & pConcepto.Hijos(lIntDescomposicion).SngFactor & vbCrLf
                 ' A factor of 0 gives Infinity or NaN under Single division rather than an
                 ' exception.
-                lSngTime = pConcepto.Hijos(lIntDescomposicion).SngRendimiento * 3600 * pConcepto.Mediciones(0).Lineas(pIntLinea).SngLineaMedicionTotal / pConcepto.Hijos(lIntDescomposicion).SngFactor
-                ' The ×8 depends on the parent concept's unit, not the child's, so 18000 s becomes
-                ' 144000 s.
-                If pConcepto.StrUnidad = "jor" Then lSngTime = lSngTime * 8
+                lSngTime = pConcepto.Hijos(lIntDescomposicion).SngRendimiento * 3600 * LineaTotal(pConcepto, pIntLinea) / pConcepto.Hijos(lIntDescomposicion).SngFactor
+                ' Labour measured in days ("jor") works 8 hours a day, so 18000 s becomes 144000 s.
+                If lLocalOBJ_Task.StrUnidad = "jor" Then lSngTime = lSngTime * 8
                 mAsString = mAsString & "Time Calculate: " & lSngTime & vbCrLf
 
             End If
         Next
 
         Return lSngTime
+    End Function
+
+    ''' <summary>
+    ''' The total of measurement line pIntLinea. A measurement with no lines counts as its one line,
+    ''' holding the measurement's total.
+    ''' </summary>
+    Private Function LineaTotal(ByVal pConcepto As BDC3Concepto, ByVal pIntLinea As Integer) As Single
+        If pConcepto.Mediciones(0).Lineas.Count = 0 Then
+            Return pConcepto.Mediciones(0).SngMedicionTotal
+        End If
+        Return pConcepto.Mediciones(0).Lineas(pIntLinea).SngLineaMedicionTotal
     End Function
 
     ''' <summary>
@@ -642,12 +652,12 @@ Public Class Connector
                     lBolRes = True
                 End If
 
-                mAsString = mAsString & "Target: " & pConceptoParent.Mediciones(0).Lineas(pIntLinea).SngLineaMedicionTotal & " (" & pConceptoParent.StrUnidad & "), Horas: " & pSngTime / 3600 & vbCrLf
+                mAsString = mAsString & "Target: " & LineaTotal(pConceptoParent, pIntLinea) & " (" & pConceptoParent.StrUnidad & "), Horas: " & pSngTime / 3600 & vbCrLf
                 Return lBolRes
 
             ElseIf (pConcepto.BytTipo = 0 Or pConcepto.BytTipo = 3) And pBolInOut Then             'Materiales, Maquinaria, Produccion: EDB Product list
                 ' Quantity is factor × rendimiento × line total, e.g. 2 × 0.5 × 10 = 10.
-                Dim lSngQty As Single = lLocalOBJ_Descomp.SngFactor * lLocalOBJ_Descomp.SngRendimiento * pConceptoParent.Mediciones(0).Lineas(pIntLinea).SngLineaMedicionTotal
+                Dim lSngQty As Single = lLocalOBJ_Descomp.SngFactor * lLocalOBJ_Descomp.SngRendimiento * LineaTotal(pConceptoParent, pIntLinea)
                 Dim lLocalOBJ_Tsio As New EntityMapper.Tsio(lStrId, pStrMachDate, pStrId_Sche, pConcepto.StrCodigo(), lSngQty, pConceptoParent.StrCodigo())
                 Return lLocalOBJ_Tsio.StoreDB(pStrMsg)
 

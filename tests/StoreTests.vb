@@ -2,15 +2,19 @@
 Public Class StoreTests
 
     <Fact>
-    Public Sub Store_MultipliesJorTimeByEight_AndGivesStepZeroToASingleDimensionlessLine()
+    Public Sub Store_MultipliesTheTimeOfLabourInDaysByEight_AndGivesStepZeroToOneDimensionlessLineOrNone()
         Dim lStrCode As String = NewProjectCode()
         Dim lStrMsg As String = Nothing
         Assert.True(ImportAndStore(WriteBudget("~K|\2\EUR\|", "~C|R##||Obra|0\|161226\|0|", "~C|C1#||Capitulo|0\|161226\|0|",
-                                               "~C|J1|jor|Jornada|1\|161226\|0|", "~C|S1|m2|Solera|1\|161226\|0|", "~C|O01|h|Peon|18\|161226\|1|",
-                                               "~D|R##|C1#\1\1\|", "~D|C1#|J1\1\1\S1\1\1\|", "~D|J1|O01\1\0.5\|", "~D|S1|O01\1\0.25\|",
-                                               "~M|C1\J1|1\1\|5|\Tramo 1\2\\\\\Tramo 2\3\\\\|", "~M|C1\S1|1\2\|4|\Unica\4\\\\|"),
+                                               "~C|J1|jor|Jornada|1\|161226\|0|", "~C|S1|m2|Solera|1\|161226\|0|", "~C|T1|m2|Tabique|1\|161226\|0|",
+                                               "~C|O01|h|Peon|18\|161226\|1|", "~C|O02|jor|Oficial|140\|161226\|1|", "~C|M01|m3|Mortero|60\|161226\|3|",
+                                               "~D|R##|C1#\1\1\|", "~D|C1#|J1\1\1\S1\1\1\T1\1\1\|", "~D|J1|O01\1\0.5\|", "~D|S1|O02\1\0.25\|",
+                                               "~D|T1|O01\1\0.25\M01\1\0.5\|", "~M|C1\J1|1\1\|5|\Tramo 1\2\\\\\Tramo 2\3\\\\|",
+                                               "~M|C1\S1|1\2\|4|\Unica\4\\\\|", "~M|C1\T1|1\3\|4||"),
                                    lStrCode, lStrMsg), lStrMsg)
-        Assert.Equal({"J1|1|28800", "J1|2|43200", "S1|0|3600"}, MachineRows(lStrCode, "s.OrderId,s.Step,m.CycleT"))
+        ' Order, step, cycle time in seconds and the material's target; T1's measurement has no lines.
+        Assert.Equal({"J1|1|3600|", "J1|2|5400|", "S1|0|28800|", "T1|0|3600|2"},
+                     MachineRows(lStrCode, "s.OrderId,s.Step,m.CycleT,COALESCE((SELECT i.Target FROM m2tsio i WHERE i.MachDate=s.MachDate AND i.Id2=s.Id),'')"))
     End Sub
 
     <Fact>
@@ -54,7 +58,7 @@ Public Class StoreTests
             Assert.True(lConnector.Import(BudgetFile, lStrMsg))
             Assert.False(lConnector.Store(Server, Port, User, Pass & "-wrong", CompanyId, "P1", "D1", NewProjectCode(), PROJECT_DATE, lStrMsg))
         End Using
-        Assert.Equal("Error in Connector.StoreDB", lStrMsg)
+        Assert.Equal("Error in Connector.StoreDB: Error in StoreDB(valreTor.EntityMapper+Curr)", lStrMsg)
     End Sub
 
     <Fact>
@@ -64,7 +68,7 @@ Public Class StoreTests
         Assert.False(ImportAndStore(WriteBudget("~K|\2\EUR\|", "~C|R##||Obra|0\|161226\|0|", "~C|C1#||Capitulo|0\|161226\|0|",
                                                 "~C|S1|m2|Solera|1\|161226\|0|", "~D|R##|C1#\1\1\|", "~D|C1#|S1\1\1\|"),
                                     lStrCode, lStrMsg))
-        Assert.Equal("Error in Connector.StoreDB", lStrMsg)
+        Assert.Matches("^Error in Connector\.StoreDB: Error .+ in Connector\.ProcessCreate\(", lStrMsg)
         Assert.Empty(Rows("SELECT Id FROM m2line WHERE Id=? UNION SELECT Id_Line2 FROM m2lili WHERE Id_Line1=?", lStrCode, lStrCode))
     End Sub
 
