@@ -25,9 +25,9 @@ Friend Class Bc3Document
 
 
     ''' <summary>
-    ''' Only the first code of each concept is compared, and '#' is removed from the searched code.
-    ''' Root and chapter codes are stored without it, so "A##", "A#" and "A" all find the same
-    ''' concept. Returns Nothing when no concept matches.
+    ''' Only the first code of each concept is compared, and the trailing '#' marks are removed from
+    ''' the searched code. Root and chapter codes are stored without them, so "A##", "A#" and "A"
+    ''' all find the same concept, and "X#Y" finds "X#Y". Returns Nothing when no concept matches.
     ''' </summary>
     Friend Function FindConcepto(pStrCodigo As String, Optional pStrPadre As String = "") As BDC3Concepto
 
@@ -43,7 +43,7 @@ Friend Class Bc3Document
             lngT = Me.Conceptos.Count - 1
 
             For lngP = 0 To lngT
-                If Me.Conceptos(lngP).StrCodigo(0) = Replace(pStrPadre, "#", "") Then
+                If Me.Conceptos(lngP).StrCodigo(0) = pStrPadre.TrimEnd("#"c) Then
                     x = New BDC3Concepto
                     x = Me.Conceptos(lngP)
                     bolFlag = True
@@ -52,7 +52,7 @@ Friend Class Bc3Document
             Next lngP
 
             If bolFlag Then
-                FindConcepto = x
+                Return x
             End If
 
         Else
@@ -63,7 +63,7 @@ Friend Class Bc3Document
             lngT = Me.Conceptos.Count - 1
 
             For lngP = 0 To lngT
-                If Me.Conceptos(lngP).StrCodigo(0) = Replace(pStrCodigo, "#", "") Then
+                If Me.Conceptos(lngP).StrCodigo(0) = pStrCodigo.TrimEnd("#"c) Then
                     FindConcepto = gConceptos(lngP)
                     Exit Function
                 End If
@@ -141,6 +141,11 @@ Friend Class Bc3Document
 
             While EOF(1) = False
                 strSr = LineInput(1)
+                ' A ~T text may hold line breaks: its record goes on over the next lines until the
+                ' "|" that closes the text.
+                Do While Left(strSr, 3) = "~T|" And UBound(Split(strSr, "|")) < 3 And Not EOF(1)
+                    strSr = strSr & vbCrLf & LineInput(1)
+                Loop
                 ' The first record that returns False stops the parse. The file is closed before
                 ' returning.
                 If Me.ParseRecord(strSr) = False Then
@@ -512,9 +517,12 @@ Friend Class Bc3Document
                                     If lngU >= 6 Then
                                         ' This runs after FillCodigos on purpose: the BytTipo
                                         ' setter only fills StrClase when it is still empty, so
-                                        ' "Raiz" and "Capitulo" are kept. The text field is
-                                        ' converted to Byte implicitly.
-                                        .BytTipo = pRecord(6)
+                                        ' "Raiz" and "Capitulo" are kept. An empty type field,
+                                        ' as chapters often have, leaves BytTipo at 0; another
+                                        ' is converted to Byte implicitly.
+                                        If Len(pRecord(6)) > 0 Then
+                                            .BytTipo = pRecord(6)
+                                        End If
                                     End If
                                 End If
                             End If

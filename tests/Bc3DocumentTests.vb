@@ -8,8 +8,8 @@ Public Class Bc3DocumentTests
     End Function
 
     <Fact>
-    Public Sub Codes_GiveTheClass_AndTheTypeKeepsRootAndChapter()
-        Dim lDoc = Parse("~C|A##||Obra|0\|161226\|1|", "~C|B#||Capitulo|0\|161226\|1|",
+    Public Sub Codes_GiveTheClass_AndATypeOrAnEmptyOneKeepsRootAndChapter()
+        Dim lDoc = Parse("~C|A##||Obra|0\|161226\|1|", "~C|B#||Capitulo|0\|161226\||",
                          "~C|X#Y|u|Entidad|0\|161226\|0|", "~C|O1|h|Peon|1\|161226\|1|")
         Assert.Equal({"A", "B", "X#Y", "O1"}, lDoc.Conceptos.Select(Function(c) c.StrCodigo))
         Assert.Equal({"Raiz", "Capitulo", "Entidad#Concepto", "Mano de obra"}, lDoc.Conceptos.Select(Function(c) c.StrClase))
@@ -17,10 +17,13 @@ Public Class Bc3DocumentTests
     End Sub
 
     <Fact>
-    Public Sub FindConcepto_FindsRootAndChapterMarksUnderThePlainCode()
-        Dim lDoc = Parse("~C|A#||Capitulo|0\|161226\|0|")
+    Public Sub FindConcepto_FindsRootAndChapterMarksUnderThePlainCode_AndInnerMarksAsTheyStand()
+        Dim lDoc = Parse("~C|A#||Capitulo|0\|161226\|0|", "~C|X#Y|u|Entidad|0\|161226\|0|", "~T|X#Y|Texto|")
         Assert.Same(lDoc.Conceptos(0), lDoc.FindConcepto("A#"))
         Assert.Same(lDoc.Conceptos(0), lDoc.FindConcepto("A##"))
+        Assert.Same(lDoc.Conceptos(0), lDoc.FindConcepto("", "A#"))
+        Assert.Equal("Texto", lDoc.FindConcepto("X#Y").StrTexto)
+        Assert.Same(lDoc.Conceptos(1), lDoc.FindConcepto("", "X#Y"))
         Assert.Null(lDoc.FindConcepto("B"))
     End Sub
 
@@ -33,6 +36,13 @@ Public Class Bc3DocumentTests
     <Fact>
     Public Sub Dates_AreKept()
         Assert.Equal({"161226", "010127", ""}, Parse("~C|E1|m|Partida|1\|161226\010127\|0|").Conceptos(0).StrFechas)
+    End Sub
+
+    <Fact>
+    Public Sub Text_GoesOnOverLineBreaksUntilItsFieldCloses()
+        Dim lDoc = Parse("~C|E1|m|Partida|1\|161226\|0|", "~T|E1|Primera linea", "", "tercera linea|", "~C|E2|m|Otra|1\|161226\|0|")
+        Assert.Equal("Primera linea" & vbCrLf & vbCrLf & "tercera linea", lDoc.Conceptos(0).StrTexto)
+        Assert.Equal(2, lDoc.Conceptos.Count)
     End Sub
 
     <Fact>
