@@ -130,7 +130,7 @@ Module Regional
     Friend Function SafeNow() As Date
         SafeNow = DateAdd("s", mLngNowCorrectionSecs, Now)
     End Function
-    Friend Sub StdDateToParts(ByVal pStr As String, ByVal pIntYear As Integer, ByVal pIntMonth As Integer, ByVal pIntDay As Integer, ByVal pStrTime As String)
+    Friend Sub StdDateToParts(ByVal pStr As String, ByRef pIntYear As Integer, ByRef pIntMonth As Integer, ByRef pIntDay As Integer, ByRef pStrTime As String)
         Dim lArrDate() As String
         Dim lIntSpacePos As Integer
 

@@ -57,7 +57,8 @@ Module Utils
         Dim lIntDigit As Integer
         Dim lStrReturn As String = Nothing
         ' Digit count follows from the base-36 logarithm: 71 needs 2 digits and becomes "1Z" (1*36
-        ' + 35).
+        ' + 35). Zero is "0"; a negative number has no code and gives "", as in CBin.
+        If pDbl <= 0 Then Return If(pDbl = 0, STR_ZERO, "")
         lIntPivot = Math.Truncate(Math.Log(pDbl) / Math.Log(36)) + 1
         For lIntDigit = lIntPivot To 1 Step -1
             If pDbl < (36 ^ (lIntDigit - 1)) Then

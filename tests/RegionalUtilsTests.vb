@@ -23,12 +23,23 @@ Public Class RegionalUtilsTests
     Public Sub NumToCodeAndCodeToNum_AreBase36()
         Assert.Equal("1Z", NumToCode(71))
         Assert.Equal(71.0, CodeToNum("1Z"))
+        Assert.Equal("0", NumToCode(0))
+        Assert.Equal("", NumToCode(-5))
     End Sub
 
     <Fact>
     Public Sub ToDate_ReadsFourteenOrEightCharacters()
         Assert.Equal(New Date(2026, 12, 16, 8, 30, 15), ToDate("20261216083015"))
         Assert.Equal(New Date(2026, 12, 16), ToDate("20261216"))
+    End Sub
+
+    <Fact>
+    Public Sub StdDateToParts_HandsBackDayMonthYearAndTime()
+        Dim lIntYear, lIntMonth, lIntDay As Integer
+        Dim lStrTime As String = Nothing
+        StdDateToParts("16/12/2026 08:30:15", lIntYear, lIntMonth, lIntDay, lStrTime)
+        Assert.Equal({2026, 12, 16}, {lIntYear, lIntMonth, lIntDay})
+        Assert.Equal("08:30:15", lStrTime)
     End Sub
 
     <Fact>
