@@ -3,12 +3,12 @@ Friend Class Bc3Document
 
     End Sub
 
-    Private gCoeficientes As New BDC3Coeficienes
-    Friend Property Coeficientes As BDC3Coeficienes
+    Private gCoeficientes As New BDC3Coeficientes
+    Friend Property Coeficientes As BDC3Coeficientes
         Get
             Return gCoeficientes
         End Get
-        Set(value As BDC3Coeficienes)
+        Set(value As BDC3Coeficientes)
             gCoeficientes = value
         End Set
     End Property
@@ -38,27 +38,25 @@ Friend Class Bc3Document
             Dim lngP, lngT As Long
 
             Dim bolFlag As Boolean
-            Dim x As BDC3Concepto = Nothing
+            Dim mConcepto As BDC3Concepto = Nothing
 
             lngT = Me.Conceptos.Count - 1
 
             For lngP = 0 To lngT
                 If Me.Conceptos(lngP).StrCodigo(0) = pStrPadre.TrimEnd("#"c) Then
-                    x = New BDC3Concepto
-                    x = Me.Conceptos(lngP)
+                    mConcepto = Me.Conceptos(lngP)
                     bolFlag = True
                     Exit For
                 End If
             Next lngP
 
             If bolFlag Then
-                Return x
+                Return mConcepto
             End If
 
         Else
 
             Dim lngP, lngT As Long
-            Dim bolFlag As Boolean
 
             lngT = Me.Conceptos.Count - 1
 
@@ -114,7 +112,6 @@ Friend Class Bc3Document
     Friend Function Store() As Boolean
 
         Dim I As Long
-        Dim strTextResult As String = ""
 
         ' The result of each Store call is not checked, so this method always returns True.
         For I = 0 To Me.Conceptos.Count - 1
@@ -131,9 +128,6 @@ Friend Class Bc3Document
         Try
 
             Dim strSr As String
-            Dim llReturnValue As Boolean
-
-            llReturnValue = False
 
             ' File number 1 is fixed. Every exit path below closes it, so the number is free again
             ' after a return or an exception.
@@ -170,7 +164,7 @@ Friend Class Bc3Document
 
         Dim strArrData() As String
         Dim mConcepto As New BDC3Concepto
-        Dim mDescompisicon As New BDC3Descomposicion
+        Dim mDescomposicion As New BDC3Descomposicion
         Dim mMedicion As New BDC3Medicion
 
         ' Lines with no '|' are skipped as successful, so blank lines do not stop the parse.
@@ -192,7 +186,7 @@ Friend Class Bc3Document
                     ' parse.
                     Return mConcepto.Parse(strArrData, Me)
                 Case "~D" '--> DESCOMPOSICION
-                    Return mDescompisicon.Parse(strArrData, Me)
+                    Return mDescomposicion.Parse(strArrData, Me)
                 Case "~Y"
                     Return True
                 Case "~R" '--> RETENTIONS
@@ -240,7 +234,7 @@ Friend Class Bc3Document
 
     End Function
 
-    Friend Class BDC3Coeficienes
+    Friend Class BDC3Coeficientes
         Public Sub New()
 
         End Sub
@@ -255,7 +249,7 @@ Friend Class Bc3Document
             End Set
         End Property
 
-        Friend Function Parse(pRecord() As String, pBCD3 As Bc3Document) As Boolean
+        Friend Function Parse(pRecord() As String, pBDC3 As Bc3Document) As Boolean
 
             Dim strArrDatos() As String
 
@@ -269,7 +263,7 @@ Friend Class Bc3Document
             ' backslash, leaving an empty last item. For example, "x\y\z\" splits to four items,
             ' and index 2 gives "z". A field with no backslash gives index -1 and throws, which
             ' ParseFile turns into False.
-            pBCD3.Coeficientes.StrDivisa = strArrDatos(UBound(strArrDatos) - 1)
+            pBDC3.Coeficientes.StrDivisa = strArrDatos(UBound(strArrDatos) - 1)
 
             Return True
 
@@ -477,18 +471,11 @@ Friend Class Bc3Document
         End Sub
 
         Friend Function StrCodigo(Optional pIdx As Long = 0) As String
-            Dim strReturnValue As String
-
-            strReturnValue = Me.StrCodigos(pIdx)
-            Return strReturnValue
+            Return Me.StrCodigos(pIdx)
         End Function
 
         Friend Function GetChild(pIdx As Long) As BDC3Descomposicion
-            Dim strReturnValue As BDC3Descomposicion
-
-            strReturnValue = Me.Hijos.Item(pIdx)
-
-            Return strReturnValue
+            Return Me.Hijos.Item(pIdx)
         End Function
 
 
@@ -568,8 +555,6 @@ Friend Class Bc3Document
                         Return False
                 End Select
             Else
-                Dim mConcepto As BDC3Concepto
-                mConcepto = Nothing
                 Return True
             End If
 
@@ -796,7 +781,6 @@ Friend Class Bc3Document
 
         Friend Function Parse(pRecord() As String, ByRef pBDC3 As Bc3Document) As Boolean
 
-            Dim mConcepto As New BDC3Concepto
             Dim mMedicion As New BDC3Medicion
             Dim lngU As Long
 
@@ -844,7 +828,7 @@ Friend Class Bc3Document
         End Function
 
         Private Function AttachToConcepto(ByRef pBDC3 As Bc3Document) As Boolean
-            Dim mConcepto As New BDC3Concepto
+            Dim mConcepto As BDC3Concepto
             mConcepto = pBDC3.FindConcepto(Me.StrHijo)
             mConcepto.Mediciones.Add(Me)
             Return True
