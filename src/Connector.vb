@@ -50,16 +50,16 @@ Public Class Connector
         Dim lStrMachList As New List(Of String)
         Dim lStrPersList As New List(Of String)
 
-        Dim lStrId_Curr As String = ""
+        Dim lStrMsg As String = ""
 
         mEDB.DatabaseOpen(pStrDBServer, pStrDBPort, pStrDBUser, pStrDBPass, pStrCompanyId)
 
-        If ProjectCreate(mBDC3.Coeficientes.StrDivisa, lStrId_Curr) Then
+        If ProjectCreate(mBDC3.Coeficientes.StrDivisa, lStrMsg) Then
             ' The root concept is passed with parent "*", which marks it as the top area named
             ' after the project code. The three lists start empty and are filled by the whole
             ' recursive walk.
-            If AreaCreate(mBDC3.Raiz, "*", "", pStrId_Devi, pStrId_Pers, mBDC3.Coeficientes.StrDivisa, lStrLineList, lStrMachList, lStrPersList, pStrProjectCode, pStrProjectDate, lStrId_Curr) Then
-                If RelationCreate(lStrLineList, lStrMachList, lStrPersList, lStrId_Curr) Then
+            If AreaCreate(mBDC3.Raiz, "*", "", pStrId_Devi, pStrId_Pers, mBDC3.Coeficientes.StrDivisa, lStrLineList, lStrMachList, lStrPersList, pStrProjectCode, pStrProjectDate, lStrMsg) Then
+                If RelationCreate(lStrLineList, lStrMachList, lStrPersList, lStrMsg) Then
                     Store = mEDB.DBCommit
                 End If
             End If
@@ -68,7 +68,7 @@ Public Class Connector
         mEDB.DatabaseClose()
 
         If Not Store Then
-            pStrMsg = "Error in Connector.StoreDB: " & lStrId_Curr
+            pStrMsg = "Error in Connector.StoreDB: " & lStrMsg
         End If
 
     End Function
@@ -117,7 +117,7 @@ Public Class Connector
 
         Dim lIntEType As Integer
         Dim lIntFor As Integer
-        Dim lLocalOBJ_Task As New Bc3Document.BDC3Concepto
+        Dim lLocalOBJ_Task As Bc3Document.BDC3Concepto
         Dim lLocalOBJ_Line As EntityMapper.Line
 
         ' Only the root uses the project code as its id. Deeper lines pass Nothing and are named
@@ -212,11 +212,11 @@ Public Class Connector
                                    ByRef pStrMsg As String) As Boolean
 
         Dim lIntMedicion, lIntDescomposicion As Integer
-        Dim lLocalOBJ_Line As String
+        Dim lStrMachWBS As String
         Dim lStrProcessId, lDescription As String
         Dim lLocalOBJ_Mach As EntityMapper.Mach
-        Dim lLocalOBJ_Task As New Bc3Document.BDC3Concepto
-        Dim lShtLineas As Integer
+        Dim lLocalOBJ_Task As Bc3Document.BDC3Concepto
+        Dim lIntLastLinea As Integer
         Dim lStrId_Sche As String = Nothing
         Try
             Dim lLocalOBJ_Unit As New EntityMapper.Unit(pConcepto.StrUnidad)
@@ -232,21 +232,21 @@ Public Class Connector
             ' With no measurement lines the loop still runs once, for index 0; otherwise it runs
             ' once per line.
             If (pConcepto.Mediciones(0).Lineas.Count = 0) Then
-                lShtLineas = pConcepto.Mediciones(0).Lineas.Count
+                lIntLastLinea = pConcepto.Mediciones(0).Lineas.Count
             Else
-                lShtLineas = pConcepto.Mediciones(0).Lineas.Count - 1
+                lIntLastLinea = pConcepto.Mediciones(0).Lineas.Count - 1
             End If
-            For lIntMedicion = 0 To lShtLineas
+            For lIntMedicion = 0 To lIntLastLinea
                 ' The machine WBS appends the line number to the concept's WBS, so the first line
                 ' under "X.03" is "X.03.01".
-                lLocalOBJ_Line = pStrWBS & "." & Format(lIntMedicion + 1, "00")
+                lStrMachWBS = pStrWBS & "." & Format(lIntMedicion + 1, "00")
 
                 lDescription = pConcepto.StrCodigo() & " " & pConcepto.StrResumen
                 If pConcepto.Mediciones(0).Lineas.Count > 1 Then
                     lDescription = lDescription & ". " & pConcepto.Mediciones(0).Lineas(lIntMedicion).StrComentario
                 End If
 
-                mAsString = mAsString & vbCrLf & lLocalOBJ_Line & " " & lStrProcessId & " " & lDescription & " [P]" & " Target: " & pConcepto.Mediciones(0).SngMedicionTotal & " Unit: " & pConcepto.StrUnidad & vbCrLf
+                mAsString = mAsString & vbCrLf & lStrMachWBS & " " & lStrProcessId & " " & lDescription & " [P]" & " Target: " & pConcepto.Mediciones(0).SngMedicionTotal & " Unit: " & pConcepto.StrUnidad & vbCrLf
 
                 Dim lSngQty As Single
                 ' A single line counts as the whole measurement, so its quantity is the concept
@@ -261,7 +261,7 @@ Public Class Connector
 
                 ' The monitoring interval is passed as 20000 / 1000 = 20; CInt rounds any
                 ' non-whole result.
-                lLocalOBJ_Mach = New EntityMapper.Mach(Nothing, lDescription, pConcepto.StrUnidad, pStrId_Pers, lLocalOBJ_Line, lSngTiempo, 0, lSngQty, mIntStShort, CInt(mIntMonCheckStatusEv / 1000), mIntDefault_LockRec)
+                lLocalOBJ_Mach = New EntityMapper.Mach(Nothing, lDescription, pConcepto.StrUnidad, pStrId_Pers, lStrMachWBS, lSngTiempo, 0, lSngQty, mIntStShort, CInt(mIntMonCheckStatusEv / 1000), mIntDefault_LockRec)
                 If Not lLocalOBJ_Mach.StoreDB(pStrId_Line, pStrMsg) Then
                     Return False
                 End If
@@ -302,16 +302,16 @@ Public Class Connector
                 ' line index plus one.
                 If (pConcepto.Mediciones(0).Lineas.Count > 0) Then
                     If (pConcepto.Mediciones(0).Lineas.Count = 1 And pConcepto.Mediciones(0).Lineas(lIntMedicion).SngLongitud = 0 And pConcepto.Mediciones(0).Lineas(lIntMedicion).SngLatitud = 0 And pConcepto.Mediciones(0).Lineas(lIntMedicion).SngAltura = 0) Then
-                        If Not ScheCreate(lLocalOBJ_Mach.StrId_Mach, pConcepto, Nothing, lIntMedicion, 0, lLocalOBJ_Line, pStrId_Devi, pStrId_Pers, lSngTiempo, lStrId_Sche, lStrMachDate, lSngQty, lDescription, pStrMsg) Then
+                        If Not ScheCreate(lLocalOBJ_Mach.StrId_Mach, pConcepto, Nothing, lIntMedicion, 0, lStrMachWBS, pStrId_Devi, pStrId_Pers, lSngTiempo, lStrId_Sche, lStrMachDate, lSngQty, lDescription, pStrMsg) Then
                             Return False
                         End If
                     Else
-                        If Not ScheCreate(lLocalOBJ_Mach.StrId_Mach, pConcepto, Nothing, lIntMedicion, lIntMedicion + 1, lLocalOBJ_Line, pStrId_Devi, pStrId_Pers, lSngTiempo, lStrId_Sche, lStrMachDate, lSngQty, lDescription, pStrMsg) Then
+                        If Not ScheCreate(lLocalOBJ_Mach.StrId_Mach, pConcepto, Nothing, lIntMedicion, lIntMedicion + 1, lStrMachWBS, pStrId_Devi, pStrId_Pers, lSngTiempo, lStrId_Sche, lStrMachDate, lSngQty, lDescription, pStrMsg) Then
                             Return False
                         End If
                     End If
                 Else
-                    If Not ScheCreate(lLocalOBJ_Mach.StrId_Mach, pConcepto, Nothing, lIntMedicion, lIntMedicion, lLocalOBJ_Line, pStrId_Devi, pStrId_Pers, lSngTiempo, lStrId_Sche, lStrMachDate, lSngQty, lDescription, pStrMsg) Then
+                    If Not ScheCreate(lLocalOBJ_Mach.StrId_Mach, pConcepto, Nothing, lIntMedicion, lIntMedicion, lStrMachWBS, pStrId_Devi, pStrId_Pers, lSngTiempo, lStrId_Sche, lStrMachDate, lSngQty, lDescription, pStrMsg) Then
                         Return False
                     End If
                 End If
@@ -321,7 +321,7 @@ Public Class Connector
                 ' line all openings are written before any closing.
                 For lIntDescomposicion = 0 To pConcepto.Hijos.Count - 1
                     lLocalOBJ_Task = mBDC3.FindConcepto(pConcepto.Hijos(lIntDescomposicion).StrCodigo, "")
-                    mAsString = mAsString & Space(Len(lLocalOBJ_Line) + 1) &
+                    mAsString = mAsString & Space(Len(lStrMachWBS) + 1) &
                     lLocalOBJ_Task.StrCodigo() & " " & pConcepto.StrCodigo() & " " & "Factor: " & pConcepto.Hijos(lIntDescomposicion).SngFactor & " Rendimiento: " & pConcepto.Hijos(lIntDescomposicion).SngRendimiento & " Unidad: " & lLocalOBJ_Task.StrUnidad & vbCrLf
 
                     '                    #RESOURCE INSERT (CREATE CONDITION)
