@@ -670,8 +670,8 @@ Class EntityMapper
         Private mSngCycleT As Single
         Private mSngCycleQ As Single
         Private mIntNPCAuto As Integer
-        Private mSngActPct As Integer
-        Private mSngOpers As Integer
+        Private mIntActPct As Integer
+        Private mIntOpers As Integer
         Private mStrId_Calc As String
         Private mBytDisallowConf As Byte
 
@@ -680,8 +680,8 @@ Class EntityMapper
             mSngCycleT = pSngCycleT
             mSngCycleQ = pSngCycleQ
             mIntNPCAuto = 0
-            mSngActPct = 100
-            mSngOpers = 10
+            mIntActPct = 100
+            mIntOpers = 10
             mStrId_Calc = pStrId_Calc
             mBytDisallowConf = 0
         End Sub
@@ -693,8 +693,8 @@ Class EntityMapper
                                          ConvertToSQLDecimalSymbol(mSngCycleT) & "," & _
                                          ConvertToSQLDecimalSymbol(mSngCycleQ) & "," & _
                                          mIntNPCAuto & "," & _
-                                         mSngActPct & "," & _
-                                         mSngOpers & ",'" & _
+                                         mIntActPct & "," & _
+                                         mIntOpers & ",'" & _
                                          mStrId_Calc & "'," & _
                                          mBytDisallowConf & ")") Then
                     Return True
@@ -797,18 +797,18 @@ Class EntityMapper
         Private Const TABLE As String = "m2prod"
         Private Const FIELDS As String = "`Id`,`Desc`"
 
-        Private mStrId_Pers As String
+        Private mStrId_Prod As String
         Private mStrDesc As String
 
-        Public Sub New(ByVal pStrId_Pers As String, ByVal pStrDesc As String)
-            mStrId_Pers = pStrId_Pers
+        Public Sub New(ByVal pStrId_Prod As String, ByVal pStrDesc As String)
+            mStrId_Prod = pStrId_Prod
             mStrDesc = pStrDesc
         End Sub
 
         Friend Function StoreDB(ByRef pStrMsg As String) As Boolean
             Try
                 If cEDB.DBExecute("REPLACE INTO m2prod (`Id`,`Desc`) " & _
-                                  "VALUES(?,?)", mStrId_Pers, mStrDesc) Then
+                                  "VALUES(?,?)", mStrId_Prod, mStrDesc) Then
                     Return True
                 End If
 
