@@ -37,7 +37,7 @@ Module Regional
         Dim lStrFrom As String
         Dim lStrFrom2 As String
         Dim lStrTo As String
-        Dim lLngSymbolOrder As Boolean
+        Dim lBolSymbolOrder As Boolean
         Dim lLngPointSymbolPos As Long
         Dim lLngCommaSymbolPos As Long
         lStrFrom = ""
@@ -67,7 +67,7 @@ Module Regional
                 ' Both symbols occur, four positions apart, as in "1,234.56" (comma 2, point 6).
                 ' The rightmost one is the decimal symbol and the other is grouping.
                 If Math.Abs(lLngPointSymbolPos - lLngCommaSymbolPos) = 4 Then
-                    lLngSymbolOrder = True
+                    lBolSymbolOrder = True
                     If lLngPointSymbolPos > lLngCommaSymbolPos Then
                         lStrFrom = "."
                         lStrFrom2 = ","
@@ -100,7 +100,7 @@ Module Regional
                 Else
                     ' The grouping symbol must go before the swap, or "1,234.56" would become
                     ' "1,234,56" under a comma culture.
-                    If lLngSymbolOrder Then pStr = Replace(pStr, lStrFrom2, Nothing)
+                    If lBolSymbolOrder Then pStr = Replace(pStr, lStrFrom2, Nothing)
                     lStrTo = Replace(pStr, lStrFrom, lStrLocalDecimalSymbol)
                 End If
             End If
